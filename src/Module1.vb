@@ -104,7 +104,8 @@ Module Module1
 
     Public Sub ProcessStart(ByVal exePath As String)
         Try
-            Process.Start(exePath)
+            ' .NET starts a file without the shell unless told to; .url and .lnk need the shell.
+            Process.Start(New ProcessStartInfo(exePath) With {.UseShellExecute = True})
         Catch ex As Exception
             MsgBox(exePath & vbCrLf & ex.Message, , "Process Start")
         End Try
