@@ -25,9 +25,9 @@ Public Class Wpfタイマー
 
     Public Sub New()
         InitializeComponent()
-        Me.button予定時刻.Visibility = Windows.Visibility.Visible
-        Me.textBlock開始時刻.Visibility = Windows.Visibility.Hidden
-        Me.progressBar経過.Visibility = Windows.Visibility.Hidden
+        Me.button予定時刻.Visibility = Visibility.Visible
+        Me.textBlock開始時刻.Visibility = Visibility.Hidden
+        Me.progressBar経過.Visibility = Visibility.Hidden
     End Sub
     Private Sub Winタイマー_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         選択ボタン色 = Color.FromRgb(255, 255, 200) '▲黄色
@@ -288,12 +288,12 @@ Public Class Wpfタイマー
         textBlock開始時刻.Text = "▼" & 時刻表現(開始時刻)
         progressBar経過.Maximum = 経過分母
         progressBar経過.Value = 0
-        progressBar経過.Visibility = Windows.Visibility.Visible
-        button予定時刻.Visibility = Windows.Visibility.Visible
-        textBlock開始時刻.Visibility = Windows.Visibility.Visible
+        progressBar経過.Visibility = Visibility.Visible
+        button予定時刻.Visibility = Visibility.Visible
+        textBlock開始時刻.Visibility = Visibility.Visible
         経過秒数 = 0
         経過表示()
-        Me.textBlock設定時間.Visibility = Windows.Visibility.Visible
+        Me.textBlock設定時間.Visibility = Visibility.Visible
         Me.textBlock設定時間.Text = "←" & 時間表記(経過分母) & "→"
         Timer秒.Start()
     End Sub
@@ -383,7 +383,7 @@ Public Class Wpfタイマー
         ' The start time text is shown only once a countdown has been set. Before that the target
         ' defaults to one hour from now, which the next line truncates to the hour, so 14:37
         ' becomes 15:00.
-        If textBlock開始時刻.Visibility = Windows.Visibility.Hidden Then
+        If textBlock開始時刻.Visibility = Visibility.Hidden Then
             予定時刻 = Now.AddHours(1)
         End If
 
