@@ -379,22 +379,25 @@ Public Class Wpfタイマー
         End If
     End Sub
     Private Sub button予定時刻_Click(sender As Object, e As RoutedEventArgs) Handles button予定時刻.Click
-        時報 = True
+        ' The dialog works on a copy, so closing it without OK leaves the running countdown as it
+        ' was.
+        Dim 時刻 As DateTime = 予定時刻
         ' The start time text is shown only once a countdown has been set. Before that the target
         ' defaults to one hour from now, which the next line truncates to the hour, so 14:37
         ' becomes 15:00.
         If textBlock開始時刻.Visibility = Visibility.Hidden Then
-            予定時刻 = Now.AddHours(1)
+            時刻 = Now.AddHours(1)
         End If
 
-        予定時刻 = New DateTime(予定時刻.Year, 予定時刻.Month, 予定時刻.Day, 予定時刻.Hour, 0, 0)
+        時刻 = New DateTime(時刻.Year, 時刻.Month, 時刻.Day, 時刻.Hour, 0, 0)
         Dim w = New Win時刻入力
         w.Owner = Me
-        w.comboBox時.Text = 予定時刻.Hour
-        w.comboBox分.Text = 予定時刻.Minute
+        w.comboBox時.Text = 時刻.Hour
+        w.comboBox分.Text = 時刻.Minute
         w.ShowDialog()
         If Not w.OK Then Exit Sub
-        予定時刻 = New DateTime(予定時刻.Year, 予定時刻.Month, 予定時刻.Day, Val(w.comboBox時.Text), Val(w.comboBox分.Text), 0)
+        時報 = True
+        予定時刻 = New DateTime(時刻.Year, 時刻.Month, 時刻.Day, Val(w.comboBox時.Text), Val(w.comboBox分.Text), 0)
         開始時刻 = Now
         ' Only the time of day is compared, so a target earlier than now means tomorrow. At 23:30
         ' with 01:00 set, 3600 - 84600 = -81000, plus 86400 = 5400 seconds.
