@@ -52,7 +52,7 @@ Partial Public Class MainWindow
         If 経過秒数 >= 経過分母 Then
             Timer秒.Stop()
             If 選択ボタン番号 >= 0 Then
-                鳴らす(設定(選択ボタン番号).音file, True)
+                鳴らす(設定(選択ボタン番号).音file, True, 設定(選択ボタン番号).timer分数)
             Else
                 Beep()
             End If

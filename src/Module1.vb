@@ -110,9 +110,10 @@ Module Module1
             MsgBox(exePath & vbCrLf & ex.Message, , "Process Start")
         End Try
     End Sub
-    Public Sub 鳴らす(ByVal file As String, Optional 実行もする As Boolean = True)
+    Public Sub 鳴らす(ByVal file As String, Optional 実行もする As Boolean = True, Optional 分数 As Integer = 0)
+        ' The sound file 分指定数 reads the preset's minute count aloud.
         If file = "分指定数" Then
-            数字を読む(file)
+            数字を読む(分数)
         End If
         Try
             Dim path As String

@@ -70,7 +70,7 @@ Public Class Wpfタイマー
                         Case ""
                             数字を読む(.timer分数)
                         Case Else
-                            鳴らす(.音file, True)
+                            鳴らす(.音file, True, .timer分数)
                     End Select
 
                 End With
