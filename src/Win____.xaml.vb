@@ -65,7 +65,7 @@ Public Class Win時刻入力
     End Sub
 
     Private Sub 時設定(a As Integer)
-        Dim i As Integer = CType(comboBox時.Text, Integer)
+        Dim i As Integer = Val(comboBox時.Text)
         i += a
         ' Steps are only ±1, so only -1 and 24 leave the range: -1 wraps to 23, 24 to 0.
         If i < 0 Then
