@@ -373,7 +373,8 @@ Public Class Wpfタイマー
     End Sub
     Private Sub MainWindow_LocationChanged(sender As Object, e As EventArgs) Handles Me.LocationChanged
         ' This keeps the picker attached below the main window as the main window moves.
-        If My.Settings.分選択画面isOpen = True Then
+        ' The window moves once before Loaded opens the picker, so the picker may not exist yet.
+        If My.Settings.分選択画面isOpen = True AndAlso Win分選択 IsNot Nothing Then
             Win分選択.Top = Me.Top + Me.Height
             Win分選択.Left = Me.Left
         End If
