@@ -157,6 +157,8 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub B_PreviewMouseUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
+        ' A right-click edits the preset (RightButtonUp) and does not start it.
+        If e.ChangedButton = MouseButton.Right Then Return
         Dim nは押した時のIX As Integer = SenderToIx(sender)
 
         Dim mybutton As System.Windows.Controls.Button = DirectCast(sender, Button)

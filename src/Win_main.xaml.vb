@@ -161,6 +161,8 @@ Public Class Wpfタイマー
         押した時のIX = SenderToIx(sender)
     End Sub
     Private Sub B_PreviewMouseUp(sender As Object, e As MouseButtonEventArgs)
+        ' A right-click edits the preset (RightButtonUp) and does not start it.
+        If e.ChangedButton = MouseButton.Right Then Return
         Dim oldIx = SenderToIx(sender)
         Dim b = CType(sender, Button)
         ' The button snaps back to its home slot before hit testing, so releasing over its own
