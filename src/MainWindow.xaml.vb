@@ -193,12 +193,17 @@ Partial Public Class MainWindow
         設定(ix) = 設定(newIx)
         設定(newIx) = 元設定
 
-        ' The running marker follows its setting to the new slot, so the white highlight stays on
-        ' the preset that is counting.
+        ' The running marker and the selected index follow their setting to the new slot, so the
+        ' white highlight and the alarm sound stay with the preset that is counting.
         If 実行中Ix = ix Then
             実行中Ix = newIx
         ElseIf 実行中Ix = newIx Then
             実行中Ix = ix
+        End If
+        If 選択ボタン番号 = ix Then
+            選択ボタン番号 = newIx
+        ElseIf 選択ボタン番号 = newIx Then
+            選択ボタン番号 = ix
         End If
     End Sub
 

@@ -181,8 +181,8 @@ Public Class Wpfタイマー
         ボタン表示Reset()
     End Sub
     ''' <summary>
-    ''' Only the settings are swapped, not the controls. The running index follows its setting so
-    ''' the highlight stays on the running preset.
+    ''' Only the settings are swapped, not the controls. The running and selected indexes follow
+    ''' their setting, so the highlight and the end sound stay with the running preset.
     ''' </summary>
     Private Sub Button交換(ix As Integer, newIx As Integer)
         Dim a = 設定(ix)
@@ -193,6 +193,12 @@ Public Class Wpfタイマー
                 実行中Ix = newIx
             Case newIx
                 実行中Ix = ix
+        End Select
+        Select Case 選択ボタン番号
+            Case ix
+                選択ボタン番号 = newIx
+            Case newIx
+                選択ボタン番号 = ix
         End Select
     End Sub
     Private Function SenderToIx(sender As Object) As Integer
