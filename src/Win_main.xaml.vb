@@ -266,6 +266,8 @@ Public Class Wpfタイマー
         End With
     End Function
     Private Sub OnClick(i As Integer) '変更1
+        ' A preset of zero length leaves the running countdown's end sound and title as they were.
+        If Getボタン秒数(i) <= 0 Then Return
         選択ボタン番号 = i
         Dim s = 設定(i).名前
         ' An unnamed preset uses its duration text as the title.
