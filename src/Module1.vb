@@ -5,7 +5,7 @@ Module Module1
     ''' <summary>
     ''' VB array bounds are inclusive, so 14 gives fifteen presets, 0 to 14.
     ''' </summary>
-    Public Const BottonMax = 14
+    Public Const ButtonMax = 14
     Private Declare Function mciSendString Lib "winmm.dll" Alias "mciSendStringA" (ByVal lpstrCommand As String, ByVal lpstrReturnString As String, ByVal uReturnLength As Integer, ByVal hwndCallback As Integer) As Integer
 
     Public Structure S設定
@@ -15,14 +15,14 @@ Module Module1
         Public 音file As String
         Public 名前 As String
     End Structure
-    Public 設定(BottonMax) As S設定
+    Public 設定(ButtonMax) As S設定
 
     Public Sub Read設定()
         Dim lines() As String = Split(TextRead(GetSettingFilePath()), vbCrLf)
 
         ' At most fifteen lines are read; presets beyond the file's line count keep their current
         ' values.
-        For i As Integer = 0 To System.Math.Min(lines.Length - 1, BottonMax)
+        For i As Integer = 0 To System.Math.Min(lines.Length - 1, ButtonMax)
 
             Dim s() As String = Split(lines(i), vbTab)
             ' A line with fewer than five fields leaves the missing fields unchanged.
@@ -52,7 +52,7 @@ Module Module1
     ''' </summary>
     Public Sub Write設定()
         Dim sb As New System.Text.StringBuilder
-        For i As Integer = 0 To BottonMax
+        For i As Integer = 0 To ButtonMax
             With 設定(i)
                 sb.Append(.timer時数.ToString() & vbTab)
                 sb.Append(.timer分数.ToString() & vbTab)

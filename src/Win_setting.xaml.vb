@@ -2,7 +2,7 @@ Imports System.Windows
 
 Public Class Winボタン設定
     ''' <summary>
-    ''' The preset's index, 0 to BottonMax, set by the caller before ShowDialog.
+    ''' The preset's index, 0 to ButtonMax, set by the caller before ShowDialog.
     ''' </summary>
     Public 設定番号 As Integer
 
