@@ -111,7 +111,7 @@ Partial Public Class MainWindow
     Private Sub ボタン生成()
         Dim n As Integer
 
-        For n = 0 To 14
+        For n = 0 To ButtonMax
             Dim myButton As New System.Windows.Controls.Button()
             myButton.Name = "B" & n
             myButton.Content = Getボタン表示(n)

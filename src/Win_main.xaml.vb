@@ -121,7 +121,7 @@ Public Class Wpfタイマー
         Next
     End Sub
     Private Sub ボタン生成()
-        For ix As Integer = 0 To 14
+        For ix As Integer = 0 To ButtonMax
             Dim b = New Button
             b.Name = "B" & ix
             b.Content = Getボタン表示(ix)
