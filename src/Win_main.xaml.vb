@@ -107,7 +107,7 @@ Public Class Wpfタイマー
         If 残り秒数 > 0 AndAlso 時 < 1 Then s &= 残り秒数 & "秒"
         Return s
     End Function
-    Private Sub ボタン設定(n As Integer) '変更1
+    Private Sub ボタン設定(n As Integer)
         For Each child In Grid1.Children
             ' Only the generated buttons have names B0 to B14; the number after B is the preset
             ' index.
@@ -265,7 +265,7 @@ Public Class Wpfタイマー
             Return 時数 * 3600 + 分数 * 60 + 秒数
         End With
     End Function
-    Private Sub OnClick(i As Integer) '変更1
+    Private Sub OnClick(i As Integer)
         ' A preset of zero length leaves the running countdown's end sound and title as they were.
         If Getボタン秒数(i) <= 0 Then Return
         選択ボタン番号 = i
@@ -326,7 +326,7 @@ Public Class Wpfタイマー
         Win設定.Top = Me.Top + IxToY(n) + System.Windows.Forms.SystemInformation.CaptionHeight
         Win設定.設定番号 = n
         Win設定.ShowDialog()
-        ボタン設定(n) '変更1
+        ボタン設定(n)
     End Sub
 
     Private Sub checkBox最前面_Checked(sender As Object, e As RoutedEventArgs) Handles checkBox最前面.Checked
