@@ -31,7 +31,7 @@ Partial Public Class MainWindow
         progressBar経過.Visibility = Visibility.Hidden
     End Sub
 
-    Private Sub Winタイマー_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
         ' DispatcherTimer ticks on the UI thread, so the handler can update controls directly. It
         ' has to exist before any button can be clicked.

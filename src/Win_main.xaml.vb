@@ -29,7 +29,7 @@ Public Class Wpfタイマー
         Me.textBlock開始時刻.Visibility = Visibility.Hidden
         Me.progressBar経過.Visibility = Visibility.Hidden
     End Sub
-    Private Sub Winタイマー_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub Wpfタイマー_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         選択ボタン色 = Color.FromRgb(255, 255, 200) '▲黄色
 
         Me.checkBox最前面.IsChecked = My.Settings.最前面
@@ -42,12 +42,12 @@ Public Class Wpfタイマー
         If My.Settings.分選択画面isOpen Then Open60分()
     End Sub
 
-    Private Sub MainWindow_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
+    Private Sub Wpfタイマー_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         ' Stopping here prevents ticks from firing after the window has closed.
         Timer秒.Stop()
         Timer秒.IsEnabled = False
     End Sub
-    Private Sub MainWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+    Private Sub Wpfタイマー_Closed(sender As Object, e As EventArgs) Handles Me.Closed
         My.Settings.Save()
     End Sub
     Private Sub Timer秒_Tick(sender As Object, e As EventArgs)
@@ -381,7 +381,7 @@ Public Class Wpfタイマー
         ' The picker window exists only while this setting is on, since only Open60分 creates it.
         If My.Settings.分選択画面isOpen Then Win分選択.ReSetボタン背景()
     End Sub
-    Private Sub MainWindow_LocationChanged(sender As Object, e As EventArgs) Handles Me.LocationChanged
+    Private Sub Wpfタイマー_LocationChanged(sender As Object, e As EventArgs) Handles Me.LocationChanged
         ' This keeps the picker attached below the main window as the main window moves.
         ' The window moves once before Loaded opens the picker, so the picker may not exist yet.
         If My.Settings.分選択画面isOpen = True AndAlso Win分選択 IsNot Nothing Then
