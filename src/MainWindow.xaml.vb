@@ -336,15 +336,15 @@ Partial Public Class MainWindow
     End Sub
 
     Public Sub アラームセット(秒数 As Integer)
-        Dim imeはスタート As DateTime = Now
-        Dim nは終了予定 As DateTime = imeはスタート.AddSeconds(秒数)
-        textBlock予定時刻.Text = 時刻表現(nは終了予定) & "▼"
+        Dim 開始時刻 As DateTime = Now
+        Dim 予定時刻 As DateTime = 開始時刻.AddSeconds(秒数)
+        textBlock予定時刻.Text = 時刻表現(予定時刻) & "▼"
 
         ' Countdowns over ten minutes show the start time without seconds.
         If 秒数 > 600 Then
-            textBlock開始時刻.Text = "▼" & imeはスタート.ToString("H時m分")
+            textBlock開始時刻.Text = "▼" & 開始時刻.ToString("H時m分")
         Else
-            textBlock開始時刻.Text = "▼" & imeはスタート.ToString("H時m分s秒")
+            textBlock開始時刻.Text = "▼" & 開始時刻.ToString("H時m分s秒")
         End If
 
         経過分母 = 秒数
