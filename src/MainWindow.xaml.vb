@@ -64,7 +64,7 @@ Partial Public Class MainWindow
 
         progressBar経過.Value = 経過秒数
         ' The taskbar takes a fraction from 0 to 1. For example, 90 of 300 seconds gives 0.3.
-        TaskBarItemInfo.ProgressValue = CDbl(経過秒数) / CDbl(経過分母)
+        TaskBarItemInfo.ProgressValue = 経過秒数 / 経過分母
 
         textBlock経過.Text = 時間表記(経過秒数)
         textBlock残り.Text = 時間表記(nは残り秒数)
@@ -79,11 +79,11 @@ Partial Public Class MainWindow
         Dim sは時間表記 As String = ""
 
         If nは分 > 0 Then
-            sは時間表記 = CStr(nは分) & "分"
+            sは時間表記 = nは分 & "分"
         End If
 
         If nは秒 > 0 Then
-            sは時間表記 &= CStr(nは秒) & "秒"
+            sは時間表記 &= nは秒 & "秒"
         End If
 
         Return sは時間表記
@@ -152,7 +152,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub B_PreviewMouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
-        押した時のButton内位置 = e.GetPosition(DirectCast(sender, System.Windows.IInputElement))
+        押した時のButton内位置 = e.GetPosition(sender)
         押した時のIX = SenderToIx(sender)
     End Sub
 
@@ -161,11 +161,11 @@ Partial Public Class MainWindow
         If e.ChangedButton = MouseButton.Right Then Return
         Dim nは押した時のIX As Integer = SenderToIx(sender)
 
-        Dim mybutton As System.Windows.Controls.Button = DirectCast(sender, Button)
+        Dim mybutton As System.Windows.Controls.Button = sender
         ' The button is put back in its own slot before the hit-test. Left at the cursor, it would
         ' match itself and the drop could never land on another slot.
         mybutton.Margin = IxToMargin(nは押した時のIX)
-        Dim Mousepoint As System.Windows.Point = e.GetPosition(DirectCast(Grid1, System.Windows.IInputElement))
+        Dim Mousepoint As System.Windows.Point = e.GetPosition(Grid1)
         Dim nは離した時のIX As Integer = MousePtoIx(Mousepoint)
 
         ' A release outside every button returns -1. The drag is dropped, and the button has
@@ -214,7 +214,7 @@ Partial Public Class MainWindow
     Private Sub B_PreviewMouseMove(sender As Object, e As System.Windows.Input.MouseEventArgs)
 
         If e.LeftButton = MouseButtonState.Pressed Then
-            Dim button As Button = DirectCast(sender, Button)
+            Dim button As Button = sender
 
             ' Subtracting the grab offset keeps the button under the same point of the cursor
             ' while dragging.
@@ -276,15 +276,15 @@ Partial Public Class MainWindow
         Dim wkString = ""
 
         If n時数 > 0 Then
-            wkString &= CStr(n時数) & "時"
+            wkString &= n時数 & "時"
         End If
 
         If n分数 > 0 Then
-            wkString &= CStr(n分数) & "分"
+            wkString &= n分数 & "分"
         End If
 
         If n秒数 > 0 Then
-            wkString &= CStr(n秒数) & "秒"
+            wkString &= n秒数 & "秒"
         End If
 
         Return wkString

@@ -74,6 +74,6 @@ Public Class Win時刻入力
         If i > 23 Then
             i = 0
         End If
-        comboBox時.Text = CStr(i)
+        comboBox時.Text = i
     End Sub
 End Class
