@@ -158,7 +158,6 @@ Module Module1
             End Select
             s2 = l
         End If
-        s1 = s1
         音fileを鳴らす(s1)
         If s2 <> "" Then
             音fileを鳴らす(s2)
@@ -194,15 +193,6 @@ Module Module1
             End Select
             s2 = l
         End If
-        Select Case l
-            Case 0
-            Case 1
-            Case 2
-            Case 3
-            Case 4
-            Case 5
-            Case 6
-        End Select
         音fileを鳴らす(s1)
         If s2 <> "" Then 音fileを鳴らす(s2)
         音fileを鳴らす("fun")
