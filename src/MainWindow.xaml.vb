@@ -1,4 +1,3 @@
-Imports System.Text
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
@@ -359,8 +358,6 @@ Partial Public Class MainWindow
     End Sub
 
     Private Function 時刻表現(d As DateTime)
-        Dim s As New StringBuilder
-
         ' Seconds appear only when they are not zero, so "9時30分" and "9時30分15秒" both occur.
         If d.Second = 0 Then
             Return d.ToString("H時m分")

@@ -308,7 +308,6 @@ Public Class Wpfタイマー
         Timer秒.Start()
     End Sub
     Private Function 時刻表現(d As DateTime)
-        Dim s As New Text.StringBuilder
         ' Seconds are left out when zero, so a whole-minute target reads as hours and minutes
         ' only.
         If d.Second = 0 Then
