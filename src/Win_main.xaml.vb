@@ -273,12 +273,8 @@ Public Class Wpfタイマー
         ' An unnamed preset uses its duration text as the title.
         If s = "" Then s = Getボタン表示(i)
         Me.Title = s
-        Dim 秒数 = Getボタン秒数(i)
-        ' A preset of zero length starts nothing and leaves the picker highlight alone.
-        If 秒数 > 0 Then
-            アラームセット(秒数)
-            Win60Reset()
-        End If
+        アラームセット(Getボタン秒数(i))
+        Win60Reset()
     End Sub
     Private Sub ボタン色設定(ix As Integer, 色 As Color)
         Dim b = CType(Me.FindName("B" & ix), Button)
