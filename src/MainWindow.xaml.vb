@@ -217,8 +217,8 @@ Partial Public Class MainWindow
 
             ' Subtracting the grab offset keeps the button under the same point of the cursor
             ' while dragging.
-            Dim midPoint As Point = e.GetPosition(Me) - 押した時のButton内位置
-            button.Margin = New Thickness(midPoint.X, midPoint.Y, 0, 0)
+            Dim topLeft As Point = e.GetPosition(Me) - 押した時のButton内位置
+            button.Margin = New Thickness(topLeft.X, topLeft.Y, 0, 0)
         End If
     End Sub
 
