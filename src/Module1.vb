@@ -117,7 +117,7 @@ Module Module1
         End If
         Try
             Dim path As String
-            path = GetSettingFolder() + "\sound\" & file
+            path = GetSoundFolder() & "\" & file
             If Not System.IO.File.Exists(path) Then
                 Beep()
                 Return
@@ -214,7 +214,7 @@ Module Module1
 
     Public Sub 音fileを鳴らす(ByVal s As String)
         Try
-            Dim path As String = GetSettingFolder() + "\sound\number\" + s + ".mp3"
+            Dim path As String = GetSoundFolder() + "\number\" + s + ".mp3"
             If Not System.IO.File.Exists(path) Then
                 Beep()
                 Return
